@@ -111,6 +111,8 @@ Public Class EMR_PrintPreview
             Dim _Dt As New DataTable
             Dim gen As New GenFunction
             _HospitalDto = _HospitalBll.Retrieve(_Criteria)(0)
+            _HosName = _HospitalDto.HospitalName : _HosAddress = _HospitalDto.HospitalAddress
+            _HosPhoneNum = _HospitalDto.HospitalPhone : _HosEmail = _HospitalDto.HospitalEmail
             decimalCount = CType(_HospitalDto.HospitalDecimal, Decimal)
             gen.CheckSession()
             hdn_radiovalue.Value = Request.QueryString("Page")
