@@ -12,7 +12,15 @@ Public Class Site
 
     Shared Sub New()
         Exec("INSERT OR REPLACE INTO HOSPITAL VALUES ('H1', 'City Hospital', '1 Main St', 'Dubai', NULL, NULL, '04-5550000', 'info@city.test', 3);" &
-             "INSERT OR REPLACE INTO USERS VALUES ('U1', 'Asha Nair')")
+             "INSERT OR REPLACE INTO USERS VALUES ('U1', 'Asha Nair');" &
+             "INSERT OR REPLACE INTO PATIENT (PT_NO, PTC_PTNAME, PTC_EMIRATESID) VALUES ('P1', 'RAVI KUMAR', '784-1'), ('P2', 'SARA ALI', '784-2');" &
+             "INSERT OR REPLACE INTO TPA VALUES ('T1', 'NEXTCARE', 'PO Box 1', NULL, 'Dubai'), ('T2', 'MEDNET', 'PO Box 2', NULL, 'Sharjah');" &
+             "INSERT OR REPLACE INTO INSCOMPANY VALUES ('I1', 'AXA GULF', 'Tower 1', 'Dubai'), ('I2', 'DAMAN', 'Tower 2', 'Abu Dhabi');" &
+             "INSERT OR REPLACE INTO CUSTOMER VALUES ('C1', 'EMIRATES AIRLINE'), ('C2', 'ADNOC');" &
+             "INSERT OR REPLACE INTO DOCTOR VALUES ('D1', 'DR JOHN SMITH');" &
+             "INSERT OR REPLACE INTO PROCEDURES VALUES ('PR1', 'MRI BRAIN', 'MRI01', '70551'), ('PR2', 'CT CHEST', 'CT02', '71250');" &
+             "INSERT OR REPLACE INTO ICD VALUES ('R51', 'Headache'), ('J45', 'Asthma');" &
+             "INSERT OR REPLACE INTO INS_CHECKLISTITEM VALUES (1, 'Claim form'), (2, 'Discharge summary')")
     End Sub
 
     Public Shared Sub Exec(ByVal Sql As String)
