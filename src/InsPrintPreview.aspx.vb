@@ -167,7 +167,7 @@ Public Class EMR_PrintPreview
             PrintDoc = PrintDoc.Replace("[EmiratesID]", IIf(_Eauth.EmiratesID = "", "", _Eauth.EmiratesID))
             PrintDoc = PrintDoc.Replace("[AuthRefNo]", IIf(_Eauth.IDPayer = "", "", _Eauth.IDPayer))
             PrintDoc = PrintDoc.Replace("[RequestedDate]", IIf(_Eauth.ReqDate = "", "", _Eauth.ReqDate))
-            PrintDoc = PrintDoc.Replace("[Comments]", IIf(_Eauth.ReqDate = "", "", _Eauth.Comments))
+            PrintDoc = PrintDoc.Replace("[Comments]", IIf(_Eauth.Comments = "", "", _Eauth.Comments))
             PrintDoc = PrintDoc.Replace("[User]", Session("UserName"))
             PrintDoc = PrintDoc.Replace("[EncounterType]", IIf(_Eauth.EncounterType = "", "", _Eauth.EncounterType))
             _Dt = _InsuranceBLL.GetInsuranceDetailsByProcedureId(Inc_slno, "", "")
@@ -402,7 +402,7 @@ Public Class EMR_PrintPreview
                 If Not IsDBNull(_Dt.Rows(0)("RID_RECVDDATE")) Then
                     PrintDoc = PrintDoc.Replace("[RecDate]", StrConv(_Dt.Rows(0)("RID_RECVDDATE"), vbProperCase))
                 Else
-                    PrintDoc = PrintDoc.Replace("[RecDate]", recdte)
+                    PrintDoc = PrintDoc.Replace("[RecDate]", Server.HtmlEncode(recdte))
 
 
 
@@ -410,7 +410,7 @@ Public Class EMR_PrintPreview
                 If Not IsDBNull(_Dt.Rows(0)("RID_DUEDATE")) Then
                     PrintDoc = PrintDoc.Replace("[RetDate]", StrConv(_Dt.Rows(0)("RID_DUEDATE"), vbProperCase))
                 Else
-                    PrintDoc = PrintDoc.Replace("[RetDate]", duedte)
+                    PrintDoc = PrintDoc.Replace("[RetDate]", Server.HtmlEncode(duedte))
 
 
                 End If
@@ -1405,7 +1405,7 @@ Public Class EMR_PrintPreview
                 PrintDoc = PrintDoc.Replace("[EmiratesID]", IIf(_Eauth.EmiratesID = "", "", _Eauth.EmiratesID))
                 PrintDoc = PrintDoc.Replace("[AuthRefNo]", IIf(_Eauth.IDPayer = "", "", _Eauth.IDPayer))
                 PrintDoc = PrintDoc.Replace("[RequestedDate]", IIf(_Eauth.ReqDate = "", "", _Eauth.ReqDate))
-                PrintDoc = PrintDoc.Replace("[Comments]", IIf(_Eauth.ReqDate = "", "", _Eauth.Comments))
+                PrintDoc = PrintDoc.Replace("[Comments]", IIf(_Eauth.Comments = "", "", _Eauth.Comments))
                 PrintDoc = PrintDoc.Replace("[User]", Session("UserName"))
 
                 PrintDoc = PrintDoc.Replace("[EncounterType]", IIf(_Eauth.EncounterType = "", "", _Eauth.EncounterType))
@@ -1446,9 +1446,6 @@ Public Class EMR_PrintPreview
 
 
                     If _Dt.Rows(i)("TYPE") = "ASK" Then
-                        If DocCode = _Dt.Rows(i)("TYPE") Then
-                            Continue For
-                        End If
                         strData = strData + "<tr>"
                         strData = strData + "<td align='left' style='padding:3px;align=left;white-space:pre-line;width: 100px; max-width: 100px;word-break: break-word; overflow: hidden; text-overflow: ellipsis;' >"
 
@@ -1460,16 +1457,13 @@ Public Class EMR_PrintPreview
                         strData = strData & "<i><strong>&nbsp;&nbsp;" & IIf(IsDBNull(_Dt.Rows(i)("USC_NAME")), "", _Dt.Rows(i)("USC_NAME")) & "&nbsp;Asked ></strong></i><br>"
                         strData = strData & "<div><i><strong>" & IIf(IsDBNull(_Dt.Rows(i)("QDATETIME")), "", Format(_Dt.Rows(i)("QDATETIME"), "hh:mm:ss tt")) & "</strong></i></div>"
 
-                        strData = strData & "<div class='Query' title='" & IIf(IsDBNull(_Dt.Rows(i)("USC_NAME")), "", _Dt.Rows(i)("USC_NAME")) & "&nbsp;Asked :&nbsp;" & IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY")) & "' >"
-                        strData = strData & IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY"))
+                        strData = strData & "<div class='Query' title='" & Server.HtmlEncode(IIf(IsDBNull(_Dt.Rows(i)("USC_NAME")), "", _Dt.Rows(i)("USC_NAME"))) & "&nbsp;Asked :&nbsp;" & Server.HtmlEncode(IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY"))) & "' >"
+                        strData = strData & Server.HtmlEncode(IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY")))
                         strData = strData + "</div>"
                         strData = strData + "</td>"
                         strData = strData + "</tr>"
                         DocCode = _Dt.Rows(i)("TYPE")
                     ElseIf _Dt.Rows(i)("TYPE") = "REP" Then
-                        If DocCode = _Dt.Rows(i)("TYPE") Then
-                            Continue For
-                        End If
                         strData = strData + "<tr>"
                         strData = strData + "<td align='right' style='padding:3px;align=left;white-space:pre-line;width: 100px; max-width: 100px;word-break: break-word; overflow: hidden; text-overflow: ellipsis;' >"
 
@@ -1486,8 +1480,8 @@ Public Class EMR_PrintPreview
                         End If
                         strData = strData & "<br><div><i><strong>" & IIf(IsDBNull(_Dt.Rows(i)("QDATETIME")), "", Format(_Dt.Rows(i)("QDATETIME"), "hh:mm:ss tt")) & "</strong></i></div>"
 
-                        strData = strData & "<div class='RQuery' title='" & IIf(IsDBNull(_Dt.Rows(i)("USC_NAME")), "", _Dt.Rows(i)("USC_NAME")) & "&nbsp;Replied :&nbsp;" & IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY")) & "' >"
-                        strData = strData & IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY"))
+                        strData = strData & "<div class='RQuery' title='" & Server.HtmlEncode(IIf(IsDBNull(_Dt.Rows(i)("USC_NAME")), "", _Dt.Rows(i)("USC_NAME"))) & "&nbsp;Replied :&nbsp;" & Server.HtmlEncode(IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY"))) & "' >"
+                        strData = strData & Server.HtmlEncode(IIf(IsDBNull(_Dt.Rows(i)("QUERY")), "", _Dt.Rows(i)("QUERY")))
                         strData = strData + "</div>"
                         strData = strData + "</td>"
                         strData = strData + "</tr>"
@@ -1575,10 +1569,10 @@ Public Class EMR_PrintPreview
                     If Not IsDBNull(_PatientDt.Rows(0)("pname")) Then
                         CheckListPrint = CheckListPrint & "<td style='width:20%'>Patient Name  </td><td style='width:20%'>:&nbsp;<b> " & _PatientDt.Rows(0)("pname") & "</b></td>"
                     End If
-                    CheckListPrint = CheckListPrint & "<td style='width:15%'>Patient ID </td><td style='width:50%'>:&nbsp;<b>" & patientNo & "</b></td></tr>"
-                    CheckListPrint = CheckListPrint & "<tr><td style='width:20%'>Bill #  </td><td style='width:20%'>:&nbsp;<b> " & arr(0) & "</b></td></tr>"
-                    CheckListPrint = CheckListPrint & "<tr><td style='width:20%'>Amount  </td><td style='width:20%'>:&nbsp;<b> " & arr(1) & "</b></td>"
-                    CheckListPrint = CheckListPrint & "<td style='width:10%'>Credit Amount </td><td style='width:15%'>:&nbsp;<b> " & arr(2) & "</b></td></tr>"
+                    CheckListPrint = CheckListPrint & "<td style='width:15%'>Patient ID </td><td style='width:50%'>:&nbsp;<b>" & Server.HtmlEncode(patientNo) & "</b></td></tr>"
+                    CheckListPrint = CheckListPrint & "<tr><td style='width:20%'>Bill #  </td><td style='width:20%'>:&nbsp;<b> " & Server.HtmlEncode(arr(0)) & "</b></td></tr>"
+                    CheckListPrint = CheckListPrint & "<tr><td style='width:20%'>Amount  </td><td style='width:20%'>:&nbsp;<b> " & Server.HtmlEncode(arr(1)) & "</b></td>"
+                    CheckListPrint = CheckListPrint & "<td style='width:10%'>Credit Amount </td><td style='width:15%'>:&nbsp;<b> " & Server.HtmlEncode(arr(2)) & "</b></td></tr>"
 
                     If Not IsDBNull(_PatientDt.Rows(0)("iname")) Then
                         CheckListPrint = CheckListPrint & "<tr><td style='width:20%'>Company Name  </td><td style='width:&nbsp;50%'>:<b> " & _PatientDt.Rows(0)("iname") & "</b></td>"

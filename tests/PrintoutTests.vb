@@ -5,7 +5,7 @@ Public Class PrintoutTests
                   "INSERT INTO INS_PROCDET VALUES (51, 'PR1', 1, 1000, 10, 'Y', 'APP-51', '2033-03-12', 'covered'), (51, 'PR2', 2, 500, 0, 'R', NULL, '2033-03-12', 'not covered'), (51, 'PR2', 1, 300, 0, 'N', NULL, NULL, NULL);" &
                   "INSERT INTO INS_DIAGNOSIS VALUES (51, 'Principal', 'R51'), (51, 'Secondary', 'J45');" &
                   "INSERT INTO INS_QUERY (INC_SLNO, IQC_TYPE, IQC_QUERYTYPE, IQC_QUERYASKTO, USC_CODE, IQD_DATETIME, IQC_QUERY) VALUES (51, 'ASK', 'E', 'I', 'U1', '2033-03-10 09:15:00', 'Send the MRI report')," &
-                  " (51, 'REP', 'E', 'I', 'U1', '2033-03-10 11:30:00', 'Report attached'), (51, 'ASK', 'E', 'I', 'U1', '2033-03-11 08:00:00', 'Any update'), (51, 'ASK', 'I', 'D', 'U1', '2033-03-11 10:00:00', 'Internal question'), (53, 'ASK', 'I', 'D', 'U1', '2033-03-12 10:00:00', 'Pre-approval question');" &
+                  " (51, 'REP', 'E', 'I', 'U1', '2033-03-10 11:30:00', 'Report attached'), (51, 'REP', 'E', 'I', 'U1', '2033-03-10 11:45:00', 'The patient''s X-ray too'), (51, 'ASK', 'E', 'I', 'U1', '2033-03-11 08:00:00', 'Any update'), (51, 'ASK', 'E', 'I', 'U1', '2033-03-11 08:30:00', 'And the patient''s bill'), (51, 'ASK', 'I', 'D', 'U1', '2033-03-11 10:00:00', 'Internal question'), (53, 'ASK', 'I', 'D', 'U1', '2033-03-12 10:00:00', 'Pre-approval question');" &
                   "INSERT OR REPLACE INTO INS_PREREQ VALUES (53, 'P2', 'I2', 'T2', 'Silver', 'CARD-53', '2033-03-12', 100, 'Pending', 'N')")
     End Sub
 
@@ -30,6 +30,10 @@ Public Class PrintoutTests
         Assert.Contains("Asha Nair&nbsp;Replied", Page.Html)
         Assert.Contains("I 11:30:00 am Report attached", Text)
         Assert.Contains("11/03/2033 I Asha Nair Asked > 08:00:00 am Any update", Text)
+        Assert.Contains("I 11:45:00 am The patient's X-ray too", Text)
+        Assert.Contains("I Asha Nair Asked > 08:30:00 am And the patient's bill", Text)
+        Assert.Contains("title='Asha Nair&nbsp;Replied :&nbsp;The patient&#39;s X-ray too'", Page.Html)
+        Assert.Contains("title='Asha Nair&nbsp;Asked :&nbsp;And the patient&#39;s bill'", Page.Html)
         Assert.DoesNotContain("Internal question", Text)
 
         Assert.Contains("No Data Found.", Site.Browser.SignedIn().Get("/InsPrintPreview.aspx?Mode=Q&Inc_slno=52&Type=P&Ex=E&Page=PROC").Text)
