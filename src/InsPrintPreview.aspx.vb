@@ -1420,7 +1420,6 @@ Public Class EMR_PrintPreview
             _Dt = _InsuranceBLL.GetQueryData(Request("Inc_slno").ToString.Trim, Request("Type").ToString.Trim, Query_flag)
             Dim strData As String
             If Not IsNothing(_Dt) AndAlso _Dt.Rows.Count > 0 Then
-                Dim DocCode As String = ""
                 strData = "<table id='tblIssItem' class='mdl_rigt_cntnt_table CommonTable' style='width:100%;height:auto;colour:black; border:none;padding:7px;'>"
                 Dim DocName As Object = IIf(IsDBNull(_Dt.Rows(0)("QDATE")), "", _Dt.Rows(0)("QDATE"))
                 Dim i As Integer
@@ -1462,7 +1461,6 @@ Public Class EMR_PrintPreview
                         strData = strData + "</div>"
                         strData = strData + "</td>"
                         strData = strData + "</tr>"
-                        DocCode = _Dt.Rows(i)("TYPE")
                     ElseIf _Dt.Rows(i)("TYPE") = "REP" Then
                         strData = strData + "<tr>"
                         strData = strData + "<td align='right' style='padding:3px;align=left;white-space:pre-line;width: 100px; max-width: 100px;word-break: break-word; overflow: hidden; text-overflow: ellipsis;' >"
@@ -1485,7 +1483,6 @@ Public Class EMR_PrintPreview
                         strData = strData + "</div>"
                         strData = strData + "</td>"
                         strData = strData + "</tr>"
-                        DocCode = _Dt.Rows(i)("TYPE")
                     End If
 
 
