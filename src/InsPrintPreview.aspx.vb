@@ -756,8 +756,8 @@ Public Class EMR_PrintPreview
 
             End If
             spTitle.InnerText = "Cover Letter"
-            Dim spageName As String = Request("custcode")
-            If spageName <> "" Then
+            Dim CustCode As String = Request("custcode")
+            If CustCode <> "" Then
 
 
                 PrintDoc = PrintDoc.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
@@ -804,7 +804,7 @@ Public Class EMR_PrintPreview
                 Sb.AppendLine("</table>")
 
                 PrintDoc = PrintDoc.Replace("[Content3]", "")
-                _CoverLetterDt = _InsuranceBLL.GetCust_PendingClaims(Session("HoCode"), spageName, Nothing, Nothing, "", "", "", True, True, True, True, "BP", "", Request("BatchNo"), "")
+                _CoverLetterDt = _InsuranceBLL.GetCust_PendingClaims(Session("HoCode"), CustCode, Nothing, Nothing, "", "", "", True, True, True, True, "BP", "", Request("BatchNo"), "")
                 strAmount = _CoverLetterDt.Compute("Sum(NETAMOUNT)", "").ToString
                 PrintDoc = PrintDoc.Replace("[Amount]", strAmount)
 
@@ -1421,7 +1421,7 @@ Public Class EMR_PrintPreview
             Dim strData As String
             If Not IsNothing(_Dt) AndAlso _Dt.Rows.Count > 0 Then
                 strData = "<table id='tblIssItem' class='mdl_rigt_cntnt_table CommonTable' style='width:100%;height:auto;colour:black; border:none;padding:7px;'>"
-                Dim DocName As Object = IIf(IsDBNull(_Dt.Rows(0)("QDATE")), "", _Dt.Rows(0)("QDATE"))
+                Dim QueryDate As Object = IIf(IsDBNull(_Dt.Rows(0)("QDATE")), "", _Dt.Rows(0)("QDATE"))
                 Dim i As Integer
                 For i = 0 To _Dt.Rows.Count - 1
                     Dim strType As String = ""
@@ -1436,11 +1436,11 @@ Public Class EMR_PrintPreview
                         strData = strData + "<tr><td  class='HeadDt' colspan='1' align='center'><strong>" & strType
                         strData = strData & IIf(IsDBNull(_Dt.Rows(i)("QDATE")), "", _Dt.Rows(i)("QDATE"))
                         strData = strData + "</strong></td></tr>"
-                    ElseIf DocName <> IIf(IsDBNull(_Dt.Rows(i)("QDATE")), "", _Dt.Rows(i)("QDATE")) Then
+                    ElseIf QueryDate <> IIf(IsDBNull(_Dt.Rows(i)("QDATE")), "", _Dt.Rows(i)("QDATE")) Then
                         strData = strData + "<tr><td  class='HeadDt' colspan='1' align='center'><strong>"
                         strData = strData & IIf(IsDBNull(_Dt.Rows(i)("QDATE")), "", _Dt.Rows(i)("QDATE"))
                         strData = strData + "</strong></td></tr>"
-                        DocName = IIf(IsDBNull(_Dt.Rows(i)("QDATE")), "", _Dt.Rows(i)("QDATE"))
+                        QueryDate = IIf(IsDBNull(_Dt.Rows(i)("QDATE")), "", _Dt.Rows(i)("QDATE"))
                     End If
 
 
@@ -1637,7 +1637,7 @@ Public Class EMR_PrintPreview
         Dim strSetPath As String = ""
 
         Dim PrintDoc As String = ""
-        Dim GentoDate As Date, GetFromDate As Date
+        Dim ToDate As Date, FromDate As Date
         Dim k As Integer
         Try
 
@@ -1648,9 +1648,9 @@ Public Class EMR_PrintPreview
             PrintDoc = Server.HtmlDecode(htmlFRead.ReadToEnd())
             htmlFRead.Close()
             _genFun.HospitalInformation(PrintDoc, "")
-            _GenFunction.ConvertToDate(fdate, GetFromDate, "dd/MM/yyyy")
-            _GenFunction.ConvertToDate(tdate, GentoDate, "dd/MM/yyyy")
-            PrintDoc = PrintDoc.Replace("[Heading]", "Previous Bill from  " & _genFun.GetDateString(GetFromDate, "dd/MM/yyyy") & " To " & _genFun.GetDateString(GentoDate, "dd/MM/yyyy"))
+            _GenFunction.ConvertToDate(fdate, FromDate, "dd/MM/yyyy")
+            _GenFunction.ConvertToDate(tdate, ToDate, "dd/MM/yyyy")
+            PrintDoc = PrintDoc.Replace("[Heading]", "Previous Bill from  " & _genFun.GetDateString(FromDate, "dd/MM/yyyy") & " To " & _genFun.GetDateString(ToDate, "dd/MM/yyyy"))
             PrintDoc = PrintDoc.Replace("[CurDate]", System.DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
             Dim _userprofilebll As New UserProfileBLL
             Dim _userdt As DataTable
@@ -1659,7 +1659,7 @@ Public Class EMR_PrintPreview
             Dim EnterBy As Object = _userdt.Select("[UserCode]='" & Session("UserCode") & "'")(0)("UserName")
             PrintDoc = PrintDoc.Replace("[EnterBy]", EnterBy)
             PrintDoc = PrintDoc.Replace("[SubHead]", "")
-            _Dt = _InsuranceBll.GetPreviousBill(PtNo, Type, GetFromDate, GentoDate, "")
+            _Dt = _InsuranceBll.GetPreviousBill(PtNo, Type, FromDate, ToDate, "")
             If _Dt.Rows.Count > 0 Then
                 sb.AppendLine("<div id='DivOutPatListPending' style='height: 523px' > ")
                 sb.AppendLine("<table  id='tblPrevBill' width='100%'  border='0' cellspacing='0' cellpadding='4' class='CommonTable'  >")
