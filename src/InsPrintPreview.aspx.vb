@@ -34,7 +34,7 @@ Public Class EMR_PrintPreview
     Private literaldata As New Literal
     Private _genFun As New GenFunction
     Private _Criteria As New Criteria
-    Dim decimalCount As Decimal
+    Dim decimalCount As Integer
     Dim _HospitalDto As New HospitalDto
     Dim _HospitalBll As New HospitalBLL
     Dim _HosAddress As String = ""
@@ -109,12 +109,11 @@ Public Class EMR_PrintPreview
 
         If Not IsPostBack Then
             Dim _Dt As New DataTable
-            Dim gen As New GenFunction
             _HospitalDto = _HospitalBll.Retrieve(_Criteria)(0)
             _HosName = _HospitalDto.HospitalName : _HosAddress = _HospitalDto.HospitalAddress
             _HosPhoneNum = _HospitalDto.HospitalPhone : _HosEmail = _HospitalDto.HospitalEmail
-            decimalCount = CType(_HospitalDto.HospitalDecimal, Decimal)
-            gen.CheckSession()
+            decimalCount = _HospitalDto.HospitalDecimal
+            _genFun.CheckSession()
             hdn_radiovalue.Value = Request.QueryString("Page")
             Dim Mode As String = Request("Mode")
             If Request("Page") = "P" Then
@@ -197,7 +196,7 @@ Public Class EMR_PrintPreview
 
                 For j = 0 To _Eauth.dtDiagnosis.Rows.Count - 1
                     Sb.AppendLine("<tr>")
-                    Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & CType(j + 1, String) & "</td>")
+                    Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & (j + 1) & "</td>")
                     Sb.AppendLine("<td class='TableData'style='white-space:normal;' >" & StrConv(_Eauth.dtDiagnosis.Rows(j)("LevelType").ToString, vbProperCase) & "</td>")
                     Sb.AppendLine("<td class='TableData'style='width:15%;white-space:normal;' >" & _Eauth.dtDiagnosis.Rows(j)("ICD_CODE").ToString & " - " & _Eauth.dtDiagnosis.Rows(j)("icc_desc").ToString & "</td>")
                     Sb.AppendLine("</tr>")
@@ -239,7 +238,7 @@ Public Class EMR_PrintPreview
 
                 For j = 0 To _Dt.Rows.Count - 1
                     Sb.AppendLine("<tr>")
-                    Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & CType(j + 1, String) & "</td>")
+                    Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & (j + 1) & "</td>")
                     Sb.AppendLine("<td class='TableData'style='width:5%;white-space:normal;' >")
                     Sb.AppendLine(IIf(IsDBNull(_Dt.Rows(j)("CPT_CODE")), "", _Dt.Rows(j)("CPT_CODE")))
                     Sb.AppendLine("</td>")
@@ -287,8 +286,8 @@ Public Class EMR_PrintPreview
                 Sb.AppendLine("</table>")
             End If
             PrintDoc = PrintDoc.Replace("[Details]", Sb.ToString)
-            PrintDoc = PrintDoc.Replace("[PrintDate]", _genFun.GetDateString(CType(System.DateTime.Today.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture), Date), "dd/MM/yyyy"))
-            PrintAreaDiv.InnerHtml = PrintDoc.ToString
+            PrintDoc = PrintDoc.Replace("[PrintDate]", _genFun.GetDateString(Date.Today, "dd/MM/yyyy"))
+            PrintAreaDiv.InnerHtml = PrintDoc
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod().Name & _
                    " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
@@ -339,7 +338,7 @@ Public Class EMR_PrintPreview
             If _Dt.Rows.Count = 0 Then
                 PrintDoc = "<div style='margin-top:10px' class='cssNoContent'>Item Details Not Found.</div>"
 
-                PrintAreaDiv.InnerHtml = PrintDoc.ToString
+                PrintAreaDiv.InnerHtml = PrintDoc
             Else
                 intI = 0
                 strRIDNO = ""
@@ -353,7 +352,7 @@ Public Class EMR_PrintPreview
 
                 End If
                 If Not IsDBNull(_Dt.Rows(0)("billdate")) Then
-                    PrintDoc = PrintDoc.Replace("[BillDate]", New GenFunction().GetDateString(CType(_Dt.Rows(0)("billdate"), Date), "dd/MM/yyyy"))
+                    PrintDoc = PrintDoc.Replace("[BillDate]", _GenFunction.GetDateString(CType(_Dt.Rows(0)("billdate"), Date), "dd/MM/yyyy"))
                 Else
                     PrintDoc = PrintDoc.Replace("[BillDate]", "")
                 End If
@@ -417,7 +416,7 @@ Public Class EMR_PrintPreview
                 PrintDoc = PrintDoc.Replace("[date]", dtCurrentDate)
                 PrintDoc = PrintDoc.Replace("[user]", StrConv(_Dt.Rows(0)("USC_NAME"), vbProperCase))
 
-                HospitalDecimal = CType(_IndentBLL.GetHospitalSettings.HospitalDecimal, Integer)
+                HospitalDecimal = _IndentBLL.GetHospitalSettings.HospitalDecimal
                 For i = 0 To _Dt.Rows.Count - 1
                     sb.AppendLine("<tr>")
                     sb.AppendLine("<td style='text-align:left;padding-left: 1%;width:1%' >" & intCount + 1 & "</td>")
@@ -432,13 +431,11 @@ Public Class EMR_PrintPreview
                 Next
                 PrintDoc = PrintDoc.Replace("[SubReport]", sb.ToString)
 
-                PrintAreaDiv.InnerHtml = PrintDoc.ToString
+                PrintAreaDiv.InnerHtml = PrintDoc
             End If
         Catch ex As Exception
 
-            Dim _LogGenFun As New GenFunction
-
-            _LogGenFun.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod().Name & _
+            _GenFunction.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod().Name & _
                    " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 
@@ -600,7 +597,7 @@ Public Class EMR_PrintPreview
                     Sb.AppendLine("<table class='TableData' style='width:100%;'>")
                     For i = 0 To _CoverLetterDt.Rows.Count - 1
                         Sb.AppendLine("<tr>")
-                        Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & CType(i + 1, String) & "</td>")
+                        Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & (i + 1) & "</td>")
                         If _CoverLetterDt.Rows(i)("IPNO").ToString.Trim.Length > 0 Then
                             Sb.AppendLine("<td class='TableData'style='width:12%;white-space:normal;' >" & _CoverLetterDt.Rows(i)("IPNO").ToString & "/<br>" & _CoverLetterDt.Rows(i)("PTNO").ToString & "</td>")
                         Else
@@ -823,7 +820,7 @@ Public Class EMR_PrintPreview
                     Sb.AppendLine("<table class='TableData' style='width:100%;'>")
                     For i = 0 To _CoverLetterDt.Rows.Count - 1
                         Sb.AppendLine("<tr>")
-                        Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & CType(i + 1, String) & "</td>")
+                        Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & (i + 1) & "</td>")
                         If _CoverLetterDt.Rows(i)("IPNO").ToString.Trim.Length > 0 Then
                             Sb.AppendLine("<td class='TableData'style='width:12%;white-space:normal;' >" & _CoverLetterDt.Rows(i)("IPNO").ToString & "/<br>" & _CoverLetterDt.Rows(i)("PTNO").ToString & "</td>")
                         Else
@@ -909,7 +906,7 @@ Public Class EMR_PrintPreview
                     Sb.AppendLine("<table class='TableData' style='width:100%;'>")
                     For i = 0 To _CoverLetterDt.Rows.Count - 1
                         Sb.AppendLine("<tr>")
-                        Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & CType(i + 1, String) & "</td>")
+                        Sb.AppendLine("<td class='TableData' style='width:5%;text-align:left'>" & (i + 1) & "</td>")
                         If _CoverLetterDt.Rows(i)("IPNO").ToString.Trim.Length > 0 Then
                             Sb.AppendLine("<td class='TableData'style='width:12%;white-space:normal;' >" & _CoverLetterDt.Rows(i)("IPNO").ToString & "/<br>" & _CoverLetterDt.Rows(i)("PTNO").ToString & "</td>")
                         Else
@@ -1363,9 +1360,7 @@ Public Class EMR_PrintPreview
             PrintAreaDiv.Visible = True
         Catch ex As Exception
 
-            Dim _LogGenFun As New GenFunction
-
-            _LogGenFun.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod().Name & _
+            _GenFunction.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod().Name & _
                    " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 
@@ -1417,7 +1412,7 @@ Public Class EMR_PrintPreview
             End If
 
 
-            _Dt = _InsuranceBLL.GetQueryData(Request("Inc_slno").ToString.Trim, Request("Type").ToString.Trim, Query_flag)
+            _Dt = _InsuranceBLL.GetQueryData(Request("Inc_slno").Trim, Request("Type").Trim, Query_flag)
             Dim strData As String
             If Not IsNothing(_Dt) AndAlso _Dt.Rows.Count > 0 Then
                 strData = "<table id='tblIssItem' class='mdl_rigt_cntnt_table CommonTable' style='width:100%;height:auto;colour:black; border:none;padding:7px;'>"
@@ -1500,8 +1495,8 @@ Public Class EMR_PrintPreview
             End If
             PrintDoc = PrintDoc.Replace("[Details]", strData)
 
-            PrintDoc = PrintDoc.Replace("[PrintDate]", _GenFunction.GetDateString(CType(System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture), Date), "dd/MM/yyyy"))
-            PrintAreaDiv.InnerHtml = PrintDoc.ToString
+            PrintDoc = PrintDoc.Replace("[PrintDate]", _GenFunction.GetDateString(DateTime.Now, "dd/MM/yyyy"))
+            PrintAreaDiv.InnerHtml = PrintDoc
             PrintAreaDiv.Visible = True
 
         Catch ex As Exception
@@ -1539,13 +1534,13 @@ Public Class EMR_PrintPreview
             PrintDoc = PrintDoc.Replace("[EnterBy]", EnterBy)
             PrintDoc = PrintDoc.Replace("[SubHead]", "")
             PrintDoc = PrintDoc.Replace("[Report]", "")
-            Dim type As String = Request("Module").ToString.Trim
-            Dim inoutnum As String = Request("SlNo").ToString.Trim
-            Dim patientNo As String = Request("Ptno").ToString.Trim
-            Dim insCode As String = Request("InsCode").ToString.Trim
-            Dim tpaCode As String = Request("TPCode").ToString.Trim
-            Dim details As String = Request("details").ToString.Trim
-            Dim checkno As String = Request("checkno").ToString.Trim
+            Dim type As String = Request("Module").Trim
+            Dim inoutnum As String = Request("SlNo").Trim
+            Dim patientNo As String = Request("Ptno").Trim
+            Dim insCode As String = Request("InsCode").Trim
+            Dim tpaCode As String = Request("TPCode").Trim
+            Dim details As String = Request("details").Trim
+            Dim checkno As String = Request("checkno").Trim
             Dim arr() As String = details.Split("?"c)
 
             If checkno <> "True" Then
@@ -1556,7 +1551,7 @@ Public Class EMR_PrintPreview
 
             Dim CheckListPrint As String = Nothing
             If Not IsNothing(_Dt) AndAlso _Dt.Rows.Count > 0 Then
-                CheckListPrint = PrintDoc.ToString
+                CheckListPrint = PrintDoc
                 CheckListPrint = CheckListPrint & "<table  style='margin-top:-10px;line-height:24px;color:navy;text-align:left;float:Left;color: #187DDB;background-color: white;padding: 15px;width:95%;'>"
                 CheckListPrint = CheckListPrint & "<tr><td colspan='3' style='text-align: center;color: black;font-size: large;'> <b>CHECKLIST FOR ENCLOSURES</b></td><tr>"
                 Dim _PatientDt As DataTable = _InsuranceBLL.GetInsuranceDetailsForCheckList(patientNo.Trim, insCode.Trim, tpaCode.Trim)
@@ -1620,8 +1615,6 @@ Public Class EMR_PrintPreview
             PrintAreaDiv.Visible = True
 
         Catch ex As Exception
-            Dim _genFun As New GenFunction
-
             _genFun.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod().Name & _
                   " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         Finally
@@ -1693,12 +1686,12 @@ Public Class EMR_PrintPreview
                     sb.AppendLine("<td>" & IIf(IsDBNull(_Dt.Rows(k)("DOC_NAME")), "", StrConv(_Dt.Rows(k)("DOC_NAME").ToString, vbProperCase)) & "</td>")
                     sb.AppendLine("<td>" & IIf(IsDBNull(_Dt.Rows(k)("CUC_NAME")), "", StrConv(_Dt.Rows(k)("CUC_NAME").ToString, vbProperCase)) & "</td>")
                     sb.AppendLine("<td>" & IIf(IsDBNull(_Dt.Rows(k)("INC_DESC")), "", StrConv(_Dt.Rows(k)("INC_DESC").ToString, vbProperCase)) & "</td>")
-                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("OPN_GROSS")), "", FormatNumber(Val(_Dt.Rows(k)("OPN_GROSS").ToString), CType(decimalCount, Integer))) & "</td>")
-                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("OPN_DISCOUNT")), "", FormatNumber(Val(_Dt.Rows(k)("OPN_DISCOUNT").ToString), CType(decimalCount, Integer))) & "</td>")
-                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("CREDIT")), "", FormatNumber(Val(_Dt.Rows(k)("CREDIT").ToString), CType(decimalCount, Integer))) & "</td>")
-                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("RPN_PTPAYABLE")), "", FormatNumber(Val(_Dt.Rows(k)("RPN_PTPAYABLE").ToString), CType(decimalCount, Integer))) & "</td>")
-                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("DUEAMT")), "", FormatNumber(Val(_Dt.Rows(k)("DUEAMT").ToString), CType(decimalCount, Integer))) & "</td>")
-                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("RECEIVE")), "", FormatNumber(Val(_Dt.Rows(k)("RECEIVE").ToString), CType(decimalCount, Integer))) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("OPN_GROSS")), "", FormatNumber(Val(_Dt.Rows(k)("OPN_GROSS").ToString), decimalCount)) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("OPN_DISCOUNT")), "", FormatNumber(Val(_Dt.Rows(k)("OPN_DISCOUNT").ToString), decimalCount)) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("CREDIT")), "", FormatNumber(Val(_Dt.Rows(k)("CREDIT").ToString), decimalCount)) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("RPN_PTPAYABLE")), "", FormatNumber(Val(_Dt.Rows(k)("RPN_PTPAYABLE").ToString), decimalCount)) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("DUEAMT")), "", FormatNumber(Val(_Dt.Rows(k)("DUEAMT").ToString), decimalCount)) & "</td>")
+                    sb.AppendLine("<td style='text-align:right;'>" & IIf(IsDBNull(_Dt.Rows(k)("RECEIVE")), "", FormatNumber(Val(_Dt.Rows(k)("RECEIVE").ToString), decimalCount)) & "</td>")
                     sb.AppendLine("</tr>")
                 Next
                 sb.AppendLine("    </tbody>")
